@@ -182,21 +182,28 @@ Module fnc
         Return tam
     End Function
 
+    ' Passa por cima do campo inteiro em pos.
+    Private Sub Pula(ByVal r() As Byte, ByRef pos As Integer)
+        Dim tipo As Byte
+        Dim tam As Integer = Campo(r, pos, tipo)
+        pos += tam
+    End Sub
+
     Private Function Respostasnmp(ByVal r() As Byte) As String
         Dim pos As Integer = 0
         Dim tipo As Byte
         Campo(r, pos, tipo)                 ' mensagem
-        pos += Campo(r, pos, tipo)          ' versão
-        pos += Campo(r, pos, tipo)          ' comunidade
+        Pula(r, pos)                        ' versão
+        Pula(r, pos)                        ' comunidade
         Campo(r, pos, tipo)                 ' GetResponse
-        pos += Campo(r, pos, tipo)          ' request-id
+        Pula(r, pos)                        ' request-id
         Dim tam As Integer = Campo(r, pos, tipo)
         If r(pos + tam - 1) <> 0 Then Return "ND" ' error-status, ex.: noSuchName
         pos += tam
-        pos += Campo(r, pos, tipo)          ' error-index
+        Pula(r, pos)                        ' error-index
         Campo(r, pos, tipo)                 ' lista de varbinds
         Campo(r, pos, tipo)                 ' varbind
-        pos += Campo(r, pos, tipo)          ' OID
+        Pula(r, pos)                        ' OID
         tam = Campo(r, pos, tipo)
         Select Case tipo
             Case &H4 ' OCTET STRING

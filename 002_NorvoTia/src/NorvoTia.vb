@@ -67,7 +67,7 @@ Public Class NorvoTia
     End Sub
 
     Function diratual() As String
-        Return AppDomain.CurrentDomain.BaseDirectory
+        Return AppDomain.CurrentDomain.BaseDirectory.TrimEnd(Path.DirectorySeparatorChar) & Path.DirectorySeparatorChar
     End Function
 
     Function paraservico() As Boolean

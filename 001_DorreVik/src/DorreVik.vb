@@ -71,6 +71,9 @@ Public Class DorreVik
         verservico.Interval = 14400000 ' 4 horas
         fnc.Logdebug("TIMER UPDATE", TimeSpan.FromMilliseconds(verservico.Interval).TotalHours & " HORAS")
 
+        AddHandler pegarede.Elapsed, New Timers.ElapsedEventHandler(AddressOf varrermaquinassoumavez)
+        pegarede.Interval = 60000 ' 1 minuto, só uma vez
+        pegarede.AutoReset = False
         fnc.Logdebug("TIMER VARREDURA IMPRESSORAS", TimeSpan.FromMilliseconds(pegarede.Interval).TotalHours & " HORAS")
 
         AddHandler leiturainicial.Elapsed, New Timers.ElapsedEventHandler(AddressOf iniciapara)

@@ -32,17 +32,7 @@ Module fnc
             Console.WriteLine(titulo & " - " & msg)
 
             If Mododebug = 1 Then
-                If Not Directory.Exists(diratual() & "log") Then
-                    Directory.CreateDirectory(diratual() & "log")
-                End If
-
-                Dim file As String = DateTime.Now.Day & "-" & DateTime.Now.Month & "-" & DateTime.Now.Year & ".txt"
-                Dim datahora As String = DateTime.Now.Date & " - " & DateTime.Now.Hour & ":" & DateTime.Now.Minute
-                Dim arquivo As String = diratual() & "log\" & "DEBUG - " & file
-                Dim writer As StreamWriter = New StreamWriter(arquivo, True)
-                writer.WriteLine(datahora & " - " & titulo & " - " & msg)
-                writer.Close()
-
+                Gravalog("DEBUG - ", titulo & " - " & msg)
             End If
         Catch ex As Exception
             Console.WriteLine("LOGDEBUG - " & ex.ToString())
@@ -51,19 +41,24 @@ Module fnc
 
     Sub LogPage(ByVal msg As String)
         Try
-            If Not Directory.Exists(diratual() & "log") Then
-                Directory.CreateDirectory(diratual() & "log")
-            End If
-
-            Dim file As String = DateTime.Now.Day & "-" & DateTime.Now.Month & "-" & DateTime.Now.Year & ".txt"
-            Dim datahora As String = DateTime.Now.Date & " - " & DateTime.Now.Hour & ":" & DateTime.Now.Minute
-            Dim arquivo As String = diratual() & "log\" & "ERRO - " & file
-            Dim writer As StreamWriter = New StreamWriter(arquivo, True)
-            writer.WriteLine(datahora & " - " & msg)
-            writer.Close()
+            Gravalog("ERRO - ", msg)
         Catch ex As Exception
             Console.WriteLine("LOGPAGE - " & ex.ToString())
         End Try
+    End Sub
+
+    ' Acrescenta a linha ao log\<prefixo>d-m-yyyy.txt.
+    Private Sub Gravalog(ByVal prefixo As String, ByVal linha As String)
+        If Not Directory.Exists(diratual() & "log") Then
+            Directory.CreateDirectory(diratual() & "log")
+        End If
+
+        Dim file As String = DateTime.Now.Day & "-" & DateTime.Now.Month & "-" & DateTime.Now.Year & ".txt"
+        Dim datahora As String = DateTime.Now.Date & " - " & DateTime.Now.Hour & ":" & DateTime.Now.Minute
+        Dim arquivo As String = diratual() & "log\" & prefixo & file
+        Dim writer As StreamWriter = New StreamWriter(arquivo, True)
+        writer.WriteLine(datahora & " - " & linha)
+        writer.Close()
     End Sub
 
     ''' <summary>

@@ -72,11 +72,15 @@ Public Class DorreVikTests
     Public Sub Scheduled_reading_once_its_hour_has_passed_reads_network_and_usb()
         Prepara(Impressoras)
         DorreVik.fnc.horaleituranahora = "00:00"
+        Dim amanha As Date = Date.Today.AddDays(1)
         Dim servico As New DorreVik.DorreVik()
         servico.Fncleituranahora()
         TemLeitura(Ricoh)
         TemLeitura(Brother, "USB")
         Assert.Equal(5, Leituras().Length)
+        ' The next scheduled reading is at the same hour tomorrow.
+        Dim proxima As Timers.Timer = GetType(DorreVik.DorreVik).GetField("leituranahora", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(servico)
+        Assert.InRange(Now.AddMilliseconds(proxima.Interval), amanha.AddSeconds(-5), amanha.AddSeconds(5))
     End Sub
 
     <Fact>
@@ -126,6 +130,11 @@ Public Class DorreVikTests
             servico.Iniciafnc()
             Assert.Equal(antes, File.GetLastWriteTime(configurador))
             Assert.Equal(antes, File.GetLastWriteTime(atualizador))
+
+            File.Copy(Path.Combine(Pasta, "xunit.core.dll"), configurador, True) ' version 2.9.3
+            File.WriteAllText(Path.Combine(Dados, "versoes.txt"), "NEWcontadorconfig=2.10.0" & vbLf & "NEWContadorUpdate=1.0.0.0")
+            servico.Iniciafnc()
+            Assert.Equal("1.0.0.0", FileVersionInfo.GetVersionInfo(configurador).FileVersion)
 
             File.WriteAllText(Path.Combine(Dados, "versoes.txt"), "NEWContadorUpdate=1.0.0.0")
             File.Delete(atualizador)

@@ -15,6 +15,7 @@ Public Class NorvoTiaTests
     <Theory>
     <InlineData("newcontador=9.0.0.0", "INICIANDO ATUALIZAÇÃO, HÁ VERSÕES RECENTES")>
     <InlineData("newcontador=1.0.0.0", "VERSÃO ATUAL DE DORREVIK É MAIS RECENTE!")>
+    <InlineData("newcontador=1.0.0.0 ", "VERSÃO ATUAL DE DORREVIK É MAIS RECENTE!")>
     <InlineData("", "ERRO AO RETORNAR DADOS: ERRO")>
     Public Sub Update_check_compares_DorreViks_version_with_the_servers(ByVal versoes As String, ByVal esperado As String)
         Prepara("")

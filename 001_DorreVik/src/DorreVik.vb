@@ -107,7 +107,8 @@ Public Class DorreVik
     Public Sub Fncleituranahora()
         Try
             leituranahora.Stop()
-            Dim diffResult As TimeSpan = CDate(Date.Now().Date & " " & fnc.horaleituranahora & ":00") - DateTime.Now
+            Dim horaleitura As Date = CDate(Date.Now().Date & " " & fnc.horaleituranahora & ":00")
+            Dim diffResult As TimeSpan = horaleitura - DateTime.Now
 
             If diffResult < New TimeSpan(0) Then
                 fnc.Logdebug("INFO:", "EFETUANDO LEITURA PROGRAMADA DAS 23:45...")
@@ -117,8 +118,8 @@ Public Class DorreVik
                 leitura.Lerips()
                 fnc.Logdebug("INFO:", "BUSCANDO MAQUINAS USB")
                 listamaqusb()
-                fnc.Logdebug("INFO:", "LEITURA NA HORA OK, AGUARDANDO 30 MIN PARA VIRAR O DIA!")
-                leituranahora.Interval = 1800000 '30 min
+                fnc.Logdebug("INFO:", "LEITURA NA HORA OK, AGUARDANDO A DO DIA SEGUINTE!")
+                leituranahora.Interval = (horaleitura.AddDays(1) - DateTime.Now).TotalMilliseconds
                 leituranahora.Start()
             Else
                 leituranahora.Interval = diffResult.TotalMilliseconds
@@ -149,7 +150,7 @@ Public Class DorreVik
                         Exit Sub
                     End If
 
-                    If Proximaversao > Versão Then
+                    If New Version(Proximaversao) > New Version(Versão) Then
                         fnc.Logdebug("UPDATE CONTADOR", "SERÁ ATUALIZADO, HÁ VERSÃO MAIS RECENTE!")
                         If paraservico() Then
                             Threading.Thread.Sleep(1500)
@@ -248,7 +249,7 @@ Public Class DorreVik
                             ipserro = ipserro & "," & ip
                         End If
                     Else
-                        If leitura.ips.Contains(ip) <> True Then
+                        If ("," & leitura.ips & ",").Contains("," & ip & ",") <> True Then
 
                             geral.gravaArquivoini("Maquinas.ini", ip, "MODELO", "ND", False)
                             geral.gravaArquivoini("Maquinas.ini", ip, "SERIE", "ND", False)
@@ -296,7 +297,7 @@ Public Class DorreVik
 
             fnc.Logdebug("UPDATE", "REMOVENDO ARQUIVO ANTIGO")
             If IO.File.Exists(fnc.diratual & "UpdateContador.exe") Then
-                My.Computer.FileSystem.DeleteFile(fnc.diratual & "UpdateContador.exe")
+                My.Computer.FileSystem.MoveFile(fnc.diratual & "UpdateContador.exe", fnc.diratual & "UpdateContador.bkp", True)
             End If
             Threading.Thread.Sleep(1200)
             Dim urlsmi As String = "http://www.printcounter.example/newcontador/UpdateContador.zip"
@@ -330,7 +331,11 @@ Public Class DorreVik
             iniciaservico()
         Catch ex As Exception
             fnc.Logdebug("DOWN SMI", ex.ToString)
+            If Not IO.File.Exists(fnc.diratual & "UpdateContador.exe") And IO.File.Exists(fnc.diratual & "UpdateContador.bkp") Then
+                My.Computer.FileSystem.MoveFile(fnc.diratual & "UpdateContador.bkp", fnc.diratual & "UpdateContador.exe")
+            End If
             verservico.Start()
+            iniciaservico()
         End Try
 
     End Sub
@@ -369,14 +374,17 @@ Public Class DorreVik
                     fnc.Logdebug("ATUALIZAÇÃO CONFIGURADOR ", "ERRO AO PEGAR A VERSÃO NOVA: " & versaonova)
                     Return False
                 Else
-                    If versaoatual < versaonova Then
+                    If New Version(versaoatual) < New Version(versaonova) Then
                         fnc.Logdebug("ATUALIZAÇÃO CONFIGURADOR ", "HÁ VERSÕES MAIS RECENTES DO CONFIGURADOR!")
                         Try
-                            My.Computer.FileSystem.DeleteFile(fnc.diratual() & "DorreVikConfig.exe")
+                            My.Computer.FileSystem.MoveFile(fnc.diratual() & "DorreVikConfig.exe", fnc.diratual() & "DorreVikConfig.bkp", True)
                             Threading.Thread.Sleep(1500)
                             Client.DownloadFile(urlsmi, fnc.diratual & "DorreVikConfig.exe")
                         Catch ex As Exception
                             fnc.Logdebug("ATUALIZAÇÃO CONFIGURADOR VV", ex.ToString)
+                            If Not IO.File.Exists(fnc.diratual() & "DorreVikConfig.exe") And IO.File.Exists(fnc.diratual() & "DorreVikConfig.bkp") Then
+                                My.Computer.FileSystem.MoveFile(fnc.diratual() & "DorreVikConfig.bkp", fnc.diratual() & "DorreVikConfig.exe")
+                            End If
                             Return True
                         End Try
                     Else
@@ -437,7 +445,7 @@ Public Class DorreVik
             leitura.Lerips()
             listamaqusb()
         Catch ex As Exception
-
+            fnc.Logdebug("LEITURA INICIAL", ex.ToString)
         End Try
 
     End Sub
@@ -561,7 +569,7 @@ Public Class DorreVik
                             fnc.Logdebug("LEITURA USB", "Impressora: " & usbmodelo & " - " & usbserie & " - Contador: " & usbcont)
 
                             Dim fazpag As String
-                            fazpag = fnc.GetPage(fnc.siteglobal & "?modelo=" & usbmodelo & "&serie=" & usbserie & "&pb=" & usbcont & "&cor=0&copiapb=0&copiacor=0&imppb=0&impcor=0&scan=0&alimentador=0&duplex=0&scanpb=0&scancor=0&trocapb=0&trocac=0&trocam=0&trocay=0&ip=USB&versao=" & fnc.versaoatual & "&nomepc=" & fnc.nomecompleto, True)
+                            fazpag = fnc.GetPage(fnc.siteglobal & "?modelo=" & Uri.EscapeDataString(usbmodelo) & "&serie=" & usbserie & "&pb=" & usbcont & "&cor=0&copiapb=0&copiacor=0&imppb=0&impcor=0&scan=0&alimentador=0&duplex=0&scanpb=0&scancor=0&trocapb=0&trocac=0&trocam=0&trocay=0&ip=USB&versao=" & fnc.versaoatual & "&nomepc=" & fnc.nomecompleto, True)
 
                         End If
 

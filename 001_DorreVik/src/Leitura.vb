@@ -150,7 +150,7 @@ Module leitura
                         Exit Sub
                     End If
 
-                    Dim xreplymib As String = GetPage("http://contador.example/newcontador/mib.php?modelo=" & modelo, False)
+                    Dim xreplymib As String = GetPage("http://contador.example/newcontador/mib.php?modelo=" & Uri.EscapeDataString(modelo), False)
 
                     If xreplymib.Trim = "ERRO" Or xreplymib.Trim = "ND" Then
 
@@ -288,7 +288,7 @@ Module leitura
                         End If
 
 
-                        Dim sitefinal = siteglobal & "?modelo=" & modelo & "&serie=" & serie & "&pb=" & pb & "&cor=" & cor &
+                        Dim sitefinal = siteglobal & "?modelo=" & Uri.EscapeDataString(modelo) & "&serie=" & serie & "&pb=" & pb & "&cor=" & cor &
                             "&copiapb=" & copiapb & "&copiacor=" & copiacor & "&imppb=" & imppb & "&impcor=" & impcor & "&scan=" & scanpb &
                             "&alimentador=" & alimentador & "&duplex=" & duplex & "&scanpb=" & scanpb & "&scancor=" & scancor & "&trocapb=" & tonerpb &
                             "&trocac=" & tonerc & "&trocam=" & tonerm & "&trocay=" & tonery & "&ip=" & xip & "&versao=" & versaoatual & "&nomepc=" & nomecompleto

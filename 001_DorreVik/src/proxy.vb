@@ -23,6 +23,8 @@ Module proxy
                 ' password keys are blanked, while IP and port stay.
                 If userproxy = "ERRO" Or passproxy = "ERRO" Then
                     Logdebug("PROXY", "O ARQUIVO DE CONFIGURAÇÃO DO PROXY APARENTA ESTAR CORROMPIDO, ELE SERÁ APAGADO, FAVOR, RECRIA-LO!")
+                    userproxy = "ND"
+                    passproxy = "ND"
                     Try
                         gravaArquivoini(arquivo, "PROXY", "USUARIO", "", False)
                         gravaArquivoini(arquivo, "PROXY", "SENHA", "", False)

@@ -192,6 +192,8 @@ Public Class NorvoTia
 
                 If userproxy = "ERRO" Or passproxy = "ERRO" Then
                     logdebug("PROXY", "O ARQUIVO DE CONFIGURAÇÃO DO PROXY APARENTA ESTAR CORROMPIDO, ELE SERÁ APAGADO, FAVOR, RECRIA-LO!")
+                    userproxy = "ND"
+                    passproxy = "ND"
                     Try
 
                         gravaArquivoini(config, "PROXY", "USUARIO", "", False)
@@ -298,13 +300,13 @@ Public Class NorvoTia
                 logdebug("VERUPD", "ERRO AO RETORNAR DADOS: " & verweb)
             Else
 
-                If verweb > verchk Then
+                If New Version(verweb) > New Version(verchk) Then
                     logdebug("UPDATE", "INICIANDO ATUALIZAÇÃO, HÁ VERSÕES RECENTES")
                     If paraservico() = True Then
                         logdebug("UPDATE", "FORÇANDO A PARADA DO SERVIÇO DORREVIK!")
                         Threading.Thread.Sleep(5000)
                         If File.Exists(diratual() & "DorreVik.exe") Then
-                            My.Computer.FileSystem.DeleteFile(diratual() & "DorreVik.exe")
+                            My.Computer.FileSystem.MoveFile(diratual() & "DorreVik.exe", diratual() & "DorreVik.bkp", True)
                         End If
 
                         Threading.Thread.Sleep(1000)
@@ -334,7 +336,13 @@ Public Class NorvoTia
                         myWebClient.DownloadFileAsync(myUri, diratual() & "DorreVik.exe")
                         logdebug("UPDATE", "ATUALIZADO DORREVIK PARA VERSÃO " & verweb)
 
-                        AddHandler myWebClient.DownloadFileCompleted, AddressOf iniciaservico
+                        AddHandler myWebClient.DownloadFileCompleted, Sub(s As Object, e As AsyncCompletedEventArgs)
+                                                                          If e.Error IsNot Nothing And File.Exists(diratual() & "DorreVik.bkp") Then
+                                                                              logdebug("UPDATE", "ERRO NO DOWNLOAD, RESTAURANDO DORREVIK: " & e.Error.Message)
+                                                                              My.Computer.FileSystem.MoveFile(diratual() & "DorreVik.bkp", diratual() & "DorreVik.exe", True)
+                                                                          End If
+                                                                          iniciaservico()
+                                                                      End Sub
                         logdebug("UPDATE", "FORCANDO INICIALIZAÇÃO DO SERVIÇO DORREVIK " & verweb)
                     End If
                 Else

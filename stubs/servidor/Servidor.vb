@@ -57,7 +57,7 @@ Public Module Servidor
                 texto = "ERRO"
                 For Each linha In File.ReadAllLines(Path.Combine(pasta, "versoes.txt"))
                     Dim partes() As String = linha.Split("="c)
-                    If partes.Length = 2 AndAlso partes(0).Trim.ToLower = pedido.QueryString("tipo").ToLower Then texto = partes(1).Trim
+                    If partes.Length = 2 AndAlso partes(0).Trim.ToLower = pedido.QueryString("tipo").ToLower Then texto = partes(1)
                 Next
             Case "leitura.php"
                 Dim leitura As String = Uri.UnescapeDataString(pedido.Url.Query.TrimStart("?"c))

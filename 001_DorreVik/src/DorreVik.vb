@@ -310,7 +310,7 @@ Public Class DorreVik
                 If fnc.userproxy = "ND" Or fnc.passproxy = "ND" Then
                     proxy.Credentials = Net.CredentialCache.DefaultCredentials
                 Else
-                    proxy.Credentials = (New Net.NetworkCredential(fnc.userproxy, fnc.passproxy))
+                    proxy.Credentials = New Net.NetworkCredential(fnc.userproxy, fnc.passproxy)
 
                 End If
             Else
@@ -318,7 +318,7 @@ Public Class DorreVik
                 If fnc.userproxy = "ND" Or fnc.passproxy = "ND" Then
                     proxy.Credentials = Net.CredentialCache.DefaultCredentials
                 Else
-                    proxy.Credentials = (New Net.NetworkCredential(fnc.userproxy, fnc.passproxy))
+                    proxy.Credentials = New Net.NetworkCredential(fnc.userproxy, fnc.passproxy)
                 End If
             End If
 
@@ -353,7 +353,7 @@ Public Class DorreVik
                 If fnc.userproxy = "ND" Or fnc.passproxy = "ND" Then
                     proxy.Credentials = Net.CredentialCache.DefaultCredentials
                 Else
-                    proxy.Credentials = (New Net.NetworkCredential(fnc.userproxy, fnc.passproxy))
+                    proxy.Credentials = New Net.NetworkCredential(fnc.userproxy, fnc.passproxy)
 
                 End If
             Else
@@ -361,7 +361,7 @@ Public Class DorreVik
                 If fnc.userproxy = "ND" Or fnc.passproxy = "ND" Then
                     proxy.Credentials = Net.CredentialCache.DefaultCredentials
                 Else
-                    proxy.Credentials = (New Net.NetworkCredential(fnc.userproxy, fnc.passproxy))
+                    proxy.Credentials = New Net.NetworkCredential(fnc.userproxy, fnc.passproxy)
                 End If
             End If
             Client.Proxy = proxy
@@ -529,9 +529,7 @@ Public Class DorreVik
 
                     Dim usbmodelotemp As String = fah.usb.conn.ReadPJLFromUsb(usbpath, "ID")
                     fnc.Logdebug("LEITURA USB", "Modelo Temp: " & usbmodelotemp)
-                    If usbmodelotemp = "ND" Or usbmodelotemp = "" Then
-                        usbmodelo = usbmodelo
-                    Else
+                    If usbmodelotemp <> "ND" And usbmodelotemp <> "" Then
                         usbmodelo = usbmodelotemp.Split(New String() {vbCrLf}, StringSplitOptions.RemoveEmptyEntries)(1).Replace("""", "").Trim()
                     End If
 
@@ -568,8 +566,7 @@ Public Class DorreVik
                         Else
                             fnc.Logdebug("LEITURA USB", "Impressora: " & usbmodelo & " - " & usbserie & " - Contador: " & usbcont)
 
-                            Dim fazpag As String
-                            fazpag = fnc.GetPage(fnc.siteglobal & "?modelo=" & Uri.EscapeDataString(usbmodelo) & "&serie=" & usbserie & "&pb=" & usbcont & "&cor=0&copiapb=0&copiacor=0&imppb=0&impcor=0&scan=0&alimentador=0&duplex=0&scanpb=0&scancor=0&trocapb=0&trocac=0&trocam=0&trocay=0&ip=USB&versao=" & fnc.versaoatual & "&nomepc=" & fnc.nomecompleto, True)
+                            fnc.GetPage(fnc.siteglobal & "?modelo=" & Uri.EscapeDataString(usbmodelo) & "&serie=" & usbserie & "&pb=" & usbcont & "&cor=0&copiapb=0&copiacor=0&imppb=0&impcor=0&scan=0&alimentador=0&duplex=0&scanpb=0&scancor=0&trocapb=0&trocac=0&trocam=0&trocay=0&ip=USB&versao=" & fnc.versaoatual & "&nomepc=" & fnc.nomecompleto, True)
 
                         End If
 
@@ -622,7 +619,7 @@ Public Class DorreVik
             Return Convert.ToInt32(Result)
 
         Catch ex As Exception
-            Return "0"
+            Return 0
         End Try
     End Function
 

@@ -45,7 +45,7 @@ Module leitura
             ' Each entry is passed to Fazleitura exactly as it appears between commas.
             Dim lista As String() = ips.Split(","c)
 
-            For i = 0 To lista.Length - 1 Step 1
+            For i = 0 To lista.Length - 1
 
                 ' Fazleitura catches its own exceptions, so one failing printer does not stop the
                 ' rest of the list.
@@ -85,8 +85,7 @@ Module leitura
 
                     Logdebug("INFO", xip & " - " & modelo)
 
-                    Dim modelosimples As String = modelo.Trim
-                    Logdebug("LEITURA SIS", "IP " & xip & " - Modelo: " & modelosimples)
+                    Logdebug("LEITURA SIS", "IP " & xip & " - Modelo: " & modelo)
 
 
                     ' An empty or "ND" answer counts as no SNMP response.
@@ -271,7 +270,7 @@ Module leitura
                                 tonerpb = pega(xip, tonerpb)
                             End If
                         Else
-                            tonerpb = 0
+                            tonerpb = "0"
                         End If
 
                         Dim tonerc As String = lerini(arquivomodelo, modelo.ToUpper, "tonerc", "0")
@@ -293,7 +292,7 @@ Module leitura
                             "&alimentador=" & alimentador & "&duplex=" & duplex & "&scanpb=" & scanpb & "&scancor=" & scancor & "&trocapb=" & tonerpb &
                             "&trocac=" & tonerc & "&trocam=" & tonerm & "&trocay=" & tonery & "&ip=" & xip & "&versao=" & versaoatual & "&nomepc=" & nomecompleto
 
-                        Dim gt As String = GetPage(sitefinal, True)
+                        GetPage(sitefinal, True)
 
 
                     End If

@@ -120,25 +120,25 @@ Public Class DorreVikTests
             File.WriteAllText(Path.Combine(Dados, "versoes.txt"), "NEWcontadorconfig=1.0.0.0" & vbLf & "NEWContadorUpdate=1.0.0.0")
             File.Delete(configurador)
             File.Delete(atualizador)
-            servico.Iniciafnc()
+            servico.Verificaupdates()
             Assert.True(File.Exists(configurador))
             Assert.True(File.Exists(atualizador))
 
             Dim antes As New Date(2020, 1, 1)
             File.SetLastWriteTime(configurador, antes)
             File.SetLastWriteTime(atualizador, antes)
-            servico.Iniciafnc()
+            servico.Verificaupdates()
             Assert.Equal(antes, File.GetLastWriteTime(configurador))
             Assert.Equal(antes, File.GetLastWriteTime(atualizador))
 
             File.Copy(Path.Combine(Pasta, "xunit.core.dll"), configurador, True) ' version 2.9.3
             File.WriteAllText(Path.Combine(Dados, "versoes.txt"), "NEWcontadorconfig=2.10.0" & vbLf & "NEWContadorUpdate=1.0.0.0")
-            servico.Iniciafnc()
+            servico.Verificaupdates()
             Assert.Equal("1.0.0.0", FileVersionInfo.GetVersionInfo(configurador).FileVersion)
 
             File.WriteAllText(Path.Combine(Dados, "versoes.txt"), "NEWContadorUpdate=1.0.0.0")
             File.Delete(atualizador)
-            servico.Iniciafnc()
+            servico.Verificaupdates()
             Assert.False(File.Exists(atualizador))
         Finally
             File.Copy(Path.Combine(downloads, "UpdateContador.zip"), atualizador, True)

@@ -67,7 +67,7 @@ Public Class DorreVik
         fnc.Logdebug("TIMER MONITORAMENTO", TimeSpan.FromMilliseconds(Tmonitor.Interval).TotalHours & " HORAS")
 
 
-        AddHandler verservico.Elapsed, New Timers.ElapsedEventHandler(AddressOf Iniciafnc)
+        AddHandler verservico.Elapsed, New Timers.ElapsedEventHandler(AddressOf Verificaupdates)
         verservico.Interval = 14400000 ' 4 horas
         fnc.Logdebug("TIMER UPDATE", TimeSpan.FromMilliseconds(verservico.Interval).TotalHours & " HORAS")
 
@@ -76,7 +76,7 @@ Public Class DorreVik
         pegarede.AutoReset = False
         fnc.Logdebug("TIMER VARREDURA IMPRESSORAS", TimeSpan.FromMilliseconds(pegarede.Interval).TotalHours & " HORAS")
 
-        AddHandler leiturainicial.Elapsed, New Timers.ElapsedEventHandler(AddressOf iniciapara)
+        AddHandler leiturainicial.Elapsed, New Timers.ElapsedEventHandler(AddressOf Fazleiturainicial)
         leiturainicial.Interval = 6000 ' 6 segundos
 
         AddHandler leituranahora.Elapsed, New Timers.ElapsedEventHandler(AddressOf Fncleituranahora)
@@ -93,9 +93,9 @@ Public Class DorreVik
         leiturainicial.Start()
         fnc.Logdebug("INFO", "INICIANDO LEITURA PRINCIPAL")
 
-        Dim f As Boolean = geral.lerini(fnc.diratual + "Config.ini", "BUSCA", "SCAN", "0")
+        Dim varredura As Boolean = geral.lerini(fnc.diratual + "Config.ini", "BUSCA", "SCAN", "0")
 
-        If f = True Then
+        If varredura = True Then
             fnc.Logdebug("INFO", "VARREDURA AUTOMATICA ESTA ATIVADA!")
 
             pegarede.Start()
@@ -133,7 +133,7 @@ Public Class DorreVik
     End Sub
 
 
-    Public Sub Iniciafnc()
+    Public Sub Verificaupdates()
         fnc.Logdebug("ATUALIZAÇÃO", "INICIANDO VERIFICAÇÃO!")
         Dim Proximaversao As String
         If MTSconfig() Then
@@ -154,14 +154,14 @@ Public Class DorreVik
                         fnc.Logdebug("UPDATE CONTADOR", "SERÁ ATUALIZADO, HÁ VERSÃO MAIS RECENTE!")
                         If paraservico() Then
                             Threading.Thread.Sleep(1500)
-                            Downsmi()
+                            Downupdatecontador()
                         End If
                     Else
                         fnc.Logdebug("UPDATE CONTADOR", "NÃO É NECESSÁRIO ATUALIZAR!")
                     End If
                 Else
                     fnc.Logdebug("UPDATE CONTADOR", "NÃO EXISTE, INICIANDO DOWNLOAD!")
-                    Downsmi()
+                    Downupdatecontador()
                 End If
             Catch ex As Exception
                 fnc.Logdebug("UPDATE", "ERRO AO ATUALIZAR UPDATE: " + ex.Message)
@@ -290,7 +290,7 @@ Public Class DorreVik
         End If
     End Sub
 
-    Private Sub Downsmi()
+    Private Sub Downupdatecontador()
         Try
 
             verservico.Stop()
@@ -300,7 +300,7 @@ Public Class DorreVik
                 My.Computer.FileSystem.MoveFile(fnc.diratual & "UpdateContador.exe", fnc.diratual & "UpdateContador.bkp", True)
             End If
             Threading.Thread.Sleep(1200)
-            Dim urlsmi As String = "http://www.printcounter.example/newcontador/UpdateContador.zip"
+            Dim urldownload As String = "http://www.printcounter.example/newcontador/UpdateContador.zip"
 
             Dim Client As New System.Net.WebClient
             Dim proxy As New Net.WebProxy
@@ -325,7 +325,7 @@ Public Class DorreVik
 
             Client.Proxy = proxy
             fnc.Logdebug("UPDATE", "EFETUANDO DOWNLOAD DO UPDATE!")
-            Client.DownloadFile(urlsmi, fnc.diratual & "UpdateContador.exe")
+            Client.DownloadFile(urldownload, fnc.diratual & "UpdateContador.exe")
             fnc.Logdebug("UPDATE", "DOWNLOAD CONCLUIDO, INICIANDO TIMER DE UPDATE E SERVIÇO")
             verservico.Start()
             iniciaservico()
@@ -344,7 +344,7 @@ Public Class DorreVik
         Try
             fnc.Logdebug("ATUALIZAÇÃO", "VERIFICANDO CONFIGURADOR!")
 
-            Dim urlsmi As String = "http://www.printcounter.example/newcontador/DorreVikConfig.zip"
+            Dim urldownload As String = "http://www.printcounter.example/newcontador/DorreVikConfig.zip"
             Dim Client As New System.Net.WebClient
             Dim proxy As New Net.WebProxy
             proxy.BypassProxyOnLocal = True
@@ -379,7 +379,7 @@ Public Class DorreVik
                         Try
                             My.Computer.FileSystem.MoveFile(fnc.diratual() & "DorreVikConfig.exe", fnc.diratual() & "DorreVikConfig.bkp", True)
                             Threading.Thread.Sleep(1500)
-                            Client.DownloadFile(urlsmi, fnc.diratual & "DorreVikConfig.exe")
+                            Client.DownloadFile(urldownload, fnc.diratual & "DorreVikConfig.exe")
                         Catch ex As Exception
                             fnc.Logdebug("ATUALIZAÇÃO CONFIGURADOR VV", ex.ToString)
                             If Not IO.File.Exists(fnc.diratual() & "DorreVikConfig.exe") And IO.File.Exists(fnc.diratual() & "DorreVikConfig.bkp") Then
@@ -392,7 +392,7 @@ Public Class DorreVik
                     End If
                 End If
             Else
-                Client.DownloadFile(urlsmi, fnc.diratual & "DorreVikConfig.exe")
+                Client.DownloadFile(urldownload, fnc.diratual & "DorreVikConfig.exe")
                 fnc.Logdebug("ATUALIZAÇÃO CONFIGURADOR ", "ATUALIZANDO EXECUTAVEL")
             End If
 
@@ -439,7 +439,7 @@ Public Class DorreVik
         End Try
 
     End Sub
-    Private Sub iniciapara(ByVal source As Object, ByVal e As Timers.ElapsedEventArgs)
+    Private Sub Fazleiturainicial(ByVal source As Object, ByVal e As Timers.ElapsedEventArgs)
         Try
             leiturainicial.Stop()
             leitura.Lerips()
@@ -477,8 +477,8 @@ Public Class DorreVik
                     fnc.Logdebug("VARRENDO REDE: ", "################## " & iptest & "##################")
                     Try
 
-                        Dim pega As Boolean = leitura.Testamaquina(iptest)
-                        If pega Then
+                        Dim responde As Boolean = leitura.Testamaquina(iptest)
+                        If responde Then
                             leitura.Fazleitura(iptest)
                             fnc.Logdebug("LEITURA SO1X", "Pego IP " & iptest & " que não existia configurado para leitura!")
                         End If

@@ -417,9 +417,9 @@ Module leitura
 
 
             ' Same model OID as Fazleitura. An "ND" answer is treated as no SNMP response.
-            Dim kk As String = pega(xip, "1.3.6.1.2.1.25.3.2.1.3.1")
+            Dim modelo As String = pega(xip, "1.3.6.1.2.1.25.3.2.1.3.1")
 
-            If kk = "ND" Then
+            If modelo = "ND" Then
                 Logdebug("TESTE DE IP: ", "FALSE")
 
                 Return False

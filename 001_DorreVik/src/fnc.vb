@@ -86,14 +86,14 @@ Module fnc
                 End If
             End If
             Dim html As String = ""
-            Dim objresquest As HttpWebRequest = DirectCast(HttpWebRequest.Create(pageUrl), System.Net.HttpWebRequest)
-            objresquest.Proxy = wbp
+            Dim objrequest As HttpWebRequest = DirectCast(HttpWebRequest.Create(pageUrl), System.Net.HttpWebRequest)
+            objrequest.Proxy = wbp
             If protocolohttp = "V1" Then
-                objresquest.ProtocolVersion = HttpVersion.Version10
+                objrequest.ProtocolVersion = HttpVersion.Version10
             End If
 
-            objresquest.Timeout = 9000
-            Dim objResponse As HttpWebResponse = DirectCast(objresquest.GetResponse(), System.Net.HttpWebResponse)
+            objrequest.Timeout = 9000
+            Dim objResponse As HttpWebResponse = DirectCast(objrequest.GetResponse(), System.Net.HttpWebResponse)
             Using objReader As StreamReader = New StreamReader(objResponse.GetResponseStream())
                 html = objReader.ReadToEnd()
             End Using
